@@ -1029,11 +1029,11 @@ Public Class MainWindow
 
             ' HTML-Entities in Sonderzeichen umwandeln
             myResult = Replace(myResult, "&Auml;", "Ä")
-            myResult = Replace(myResult, "&Öuml;", "Ö")
-            myResult = Replace(myResult, "&Üuml;", "Ü")
-            myResult = Replace(myResult, "&äuml;", "ä")
-            myResult = Replace(myResult, "&öuml;", "ö")
-            myResult = Replace(myResult, "&üuml;", "ü")
+            myResult = Replace(myResult, "&Ouml;", "Ö")
+            myResult = Replace(myResult, "&Uuml;", "Ü")
+            myResult = Replace(myResult, "&auml;", "ä")
+            myResult = Replace(myResult, "&ouml;", "ö")
+            myResult = Replace(myResult, "&uuml;", "ü")
             myResult = Replace(myResult, "&szlig;", "ß")
             myResult = Replace(myResult, "&apos;", "'")
 
