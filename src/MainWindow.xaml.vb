@@ -88,7 +88,7 @@ Public Class MainWindow
     ''' <param name="e"></param>
     Private Sub worker_DoWork(sender As System.Object, e As DoWorkEventArgs)
 
-        e.Result = ReadWebText("https://musicportal.example/musicplayer/getplaylist.php")
+        e.Result = ReadWebText(Variablen.myServerID & "musicplayer/getplaylist.php")
 
     End Sub
 
@@ -340,7 +340,7 @@ Public Class MainWindow
                     myLBPMusicPlayer.Play()
 
                     ' Count Playtime
-                    myPlaytime = ReadWebText("https://musicportal.example/musicplayer/getsong.php")
+                    myPlaytime = ReadWebText(Variablen.myServerID & "musicplayer/getsong.php")
 
                     Exit Sub
 
@@ -411,7 +411,7 @@ Public Class MainWindow
                     myLBPMusicPlayer.Play()
 
                     ' Count Playtime
-                    myPlaytime = ReadWebText("https://musicportal.example/musicplayer/getsong.php")
+                    myPlaytime = ReadWebText(Variablen.myServerID & "musicplayer/getsong.php")
 
                     Exit Sub
 
@@ -447,7 +447,7 @@ Public Class MainWindow
             myLBPMusicPlayer.Play()
 
             ' Count Playtime
-            myPlaytime = ReadWebText("https://musicportal.example/musicplayer/getsong.php")
+            myPlaytime = ReadWebText(Variablen.myServerID & "musicplayer/getsong.php")
 
         Catch ex As Exception
         End Try
@@ -548,7 +548,7 @@ Public Class MainWindow
                         myLBPMusicPlayer.Play()
 
                         ' Count Playtime
-                        myPlaytime = ReadWebText("https://musicportal.example/musicplayer/getsong.php")
+                        myPlaytime = ReadWebText(Variablen.myServerID & "musicplayer/getsong.php")
 
                         Exit For
 
@@ -614,7 +614,7 @@ Public Class MainWindow
             myLBPMusicPlayer.Play()
 
             ' Count Playtime
-            myPlaytime = ReadWebText("https://musicportal.example/musicplayer/getsong.php")
+            myPlaytime = ReadWebText(Variablen.myServerID & "musicplayer/getsong.php")
 
         Catch ex As Exception
         End Try
@@ -670,7 +670,7 @@ Public Class MainWindow
             myLBPMusicPlayer.Play()
 
             ' Count Playtime
-            myPlaytime = ReadWebText("https://musicportal.example/musicplayer/getsong.php")
+            myPlaytime = ReadWebText(Variablen.myServerID & "musicplayer/getsong.php")
 
         Catch ex As Exception
         End Try
@@ -709,7 +709,7 @@ Public Class MainWindow
                     myWin2.ShowDialog()
 
                     ' Count Playtime
-                    myPlaytime = ReadWebText("https://musicportal.example/musicplayer/getdownload.php")
+                    myPlaytime = ReadWebText(Variablen.myServerID & "musicplayer/getdownload.php")
 
                 End If
 

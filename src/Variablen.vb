@@ -9,8 +9,8 @@ Public Module Variablen
     ' ID des Anwenders, wird von SetProgramID gesetzt
     Public myProgramID As String = ""
 
-    ' Adresse des Servers, mit Slash am Ende
-    Public myServerID As String = "https://musicportal.example/"
+    ' Adresse des Servers, mit Slash am Ende (Einstellung ServerID, wie SetProgramID im Registry des Anwenders)
+    Public myServerID As String = GetSetting("LBPMusicPlayer", "Settings", "ServerID", "https://musicportal.example/")
 
     ' Download: Quelle (URL) und Ziel (Datei)
     Public myCopyPathA As String = ""
