@@ -11,7 +11,7 @@ Module Program
     Sub Main(args As String())
 
         Dim myFolder As String = AppContext.BaseDirectory
-        Dim myCounts As New Dictionary(Of String, Integer) From {{"getsong.php", 0}, {"getdownload.php", 0}}
+        Dim myCounts As New Dictionary(Of String, Integer) From {{"musicplayer/getsong.php", 0}, {"musicplayer/getdownload.php", 0}}
 
         Dim myListener As New HttpListener()
         myListener.Prefixes.Add("http://localhost:" & args(0) & "/")
@@ -21,23 +21,23 @@ Module Program
         Do
             Dim myContext As HttpListenerContext = myListener.GetContext()
             Dim myPath As String = myContext.Request.Url.AbsolutePath.TrimStart("/"c)
-            Dim myName As String = Path.GetFileName(myPath)
+            Dim myFile As String = Path.Combine(myFolder, myPath)
             Dim myAnswer As Byte() = Nothing
 
-            If myContext.Request.HttpMethod = "POST" AndAlso myPath.StartsWith("musicplayer/") Then
+            If myContext.Request.HttpMethod = "POST" Then
 
                 Dim myForm = HttpUtility.ParseQueryString(New StreamReader(myContext.Request.InputStream).ReadToEnd())
 
-                If myName = "getplaylist.php" Then
+                If myPath = "musicplayer/getplaylist.php" Then
                     myAnswer = Encoding.ASCII.GetBytes(Playlist(Path.Combine(myFolder, "playlist.txt")))
-                ElseIf myCounts.ContainsKey(myName) Then
-                    myCounts(myName) += 1
-                    Console.WriteLine(myName & " " & myCounts(myName) & ": ProgramID=" & myForm("ProgramID") & " Version=" & myForm("Version"))
-                    myAnswer = Encoding.ASCII.GetBytes(myCounts(myName).ToString())
+                ElseIf myCounts.ContainsKey(myPath) Then
+                    myCounts(myPath) += 1
+                    Console.WriteLine(myPath & " " & myCounts(myPath) & ": ProgramID=" & myForm("ProgramID") & " Version=" & myForm("Version"))
+                    myAnswer = Encoding.ASCII.GetBytes(myCounts(myPath).ToString())
                 End If
 
-            ElseIf myContext.Request.HttpMethod = "GET" AndAlso File.Exists(Path.Combine(myFolder, myPath)) Then
-                myAnswer = File.ReadAllBytes(Path.Combine(myFolder, myPath))
+            ElseIf myContext.Request.HttpMethod = "GET" AndAlso File.Exists(myFile) Then
+                myAnswer = File.ReadAllBytes(myFile)
             End If
 
             If myAnswer Is Nothing Then
