@@ -1002,6 +1002,8 @@ Public Class MainWindow
             Dim objResponse As HttpWebResponse = objRequest.GetResponse()
             responseStream = New StreamReader(objResponse.GetResponseStream())
             responseString = responseStream.ReadToEnd()
+            responseStream.Close()
+            objResponse.Close()
             ReadWebText = responseString
 
         Catch ex As Exception
