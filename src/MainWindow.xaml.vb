@@ -327,8 +327,9 @@ Public Class MainWindow
             ' The loop starts at 1, so the first song has no predecessor and nothing happens.
             For i = 1 To ListSongs.Items.Count - 1
                 ' A song is matched to the playing source by comparing "/" plus Song.Path with the
-                ' URI path. This relies on the source being Variablen.myServerID followed by Path.
-                If "/" & DirectCast(ListSongs.Items(i), Song).Path.ToString = myLBPMusicPlayer.Source.AbsolutePath Then
+                ' unescaped URI path. This relies on the source being Variablen.myServerID followed
+                ' by Path.
+                If "/" & DirectCast(ListSongs.Items(i), Song).Path.ToString = Uri.UnescapeDataString(myLBPMusicPlayer.Source.AbsolutePath) Then
 
                     'http://musicportal.example/songs/xxx.ogg
                     Dim myPath As String = Variablen.myServerID & DirectCast(ListSongs.Items(i - 1), Song).Path.ToString
@@ -401,7 +402,7 @@ Public Class MainWindow
 
             ' The loop stops at Count - 2, so Next on the last song does nothing.
             For i = 0 To ListSongs.Items.Count - 2
-                If "/" & DirectCast(ListSongs.Items(i), Song).Path.ToString = myLBPMusicPlayer.Source.AbsolutePath Then
+                If "/" & DirectCast(ListSongs.Items(i), Song).Path.ToString = Uri.UnescapeDataString(myLBPMusicPlayer.Source.AbsolutePath) Then
 
                     'http://musicportal.example/songs/xxx.ogg
                     Dim myPath As String = Variablen.myServerID & DirectCast(ListSongs.Items(i + 1), Song).Path.ToString
@@ -464,7 +465,7 @@ Public Class MainWindow
 
             For i = 0 To ListSongs.Items.Count - 1
                 ' Before anything has played, Source is Nothing, and the exception is swallowed.
-                If "/" & DirectCast(ListSongs.Items(i), Song).Path.ToString = myLBPMusicPlayer.Source.AbsolutePath Then
+                If "/" & DirectCast(ListSongs.Items(i), Song).Path.ToString = Uri.UnescapeDataString(myLBPMusicPlayer.Source.AbsolutePath) Then
                     Dim myLBPme As String = DirectCast(ListSongs.Items(i), Song).LBPme.ToString
                     ' Process.Start would also launch local files or programs, so only absolute
                     ' http and https addresses are opened.
@@ -490,7 +491,7 @@ Public Class MainWindow
         Try
 
             For i = 0 To ListSongs.Items.Count - 1
-                If "/" & DirectCast(ListSongs.Items(i), Song).Path.ToString = myLBPMusicPlayer.Source.AbsolutePath Then
+                If "/" & DirectCast(ListSongs.Items(i), Song).Path.ToString = Uri.UnescapeDataString(myLBPMusicPlayer.Source.AbsolutePath) Then
                     txtCreator.Text = DirectCast(ListSongs.Items(i), Song).Creator.ToString
                     txtSontitel.Text = DirectCast(ListSongs.Items(i), Song).Songtitle.ToString
                     ' Selecting the row keeps the list highlight in step with the song that is
@@ -538,7 +539,7 @@ Public Class MainWindow
                 ' The loop stops at Count - 2, so the last song has no successor and playback
                 ' simply stops there.
                 For i = 0 To ListSongs.Items.Count - 2
-                    If "/" & DirectCast(ListSongs.Items(i), Song).Path.ToString = myLBPMusicPlayer.Source.AbsolutePath Then
+                    If "/" & DirectCast(ListSongs.Items(i), Song).Path.ToString = Uri.UnescapeDataString(myLBPMusicPlayer.Source.AbsolutePath) Then
 
                         'http://musicportal.example/songs/xxx.ogg
                         Dim myPath As String = Variablen.myServerID & DirectCast(ListSongs.Items(i + 1), Song).Path.ToString
