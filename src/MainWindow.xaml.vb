@@ -978,7 +978,7 @@ Public Class MainWindow
         Try
 
             ' TSL aktivieren (TLS 1.2)
-            ServicePointManager.SecurityProtocol = CType(3072, SecurityProtocolType)
+            ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
             ' Daten zusammenstellen
             Dim odaten As String = "PLZ=1" & "&ProgramID=" & Variablen.myProgramID & "&Version=" & Variablen.myVersion.Replace(".", "-")
