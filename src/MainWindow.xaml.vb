@@ -333,7 +333,6 @@ Public Class MainWindow
 
                     'http://musicportal.example/songs/xxx.ogg
                     Dim myPath As String = Variablen.myServerID & DirectCast(ListSongs.Items(i - 1), Song).Path.ToString
-                    Dim myPlaytime As String
 
                     ' Replace swaps every "https" in the string, not only the scheme, and it is
                     ' case-sensitive.
@@ -341,7 +340,7 @@ Public Class MainWindow
                     myLBPMusicPlayer.Play()
 
                     ' Count Playtime
-                    myPlaytime = ReadWebText(Variablen.myServerID & "musicplayer/getsong.php")
+                    ReadWebText(Variablen.myServerID & "musicplayer/getsong.php")
 
                     Exit Sub
 
@@ -406,13 +405,12 @@ Public Class MainWindow
 
                     'http://musicportal.example/songs/xxx.ogg
                     Dim myPath As String = Variablen.myServerID & DirectCast(ListSongs.Items(i + 1), Song).Path.ToString
-                    Dim myPlaytime As String
 
                     myLBPMusicPlayer.Source = New Uri(Microsoft.VisualBasic.Replace(myPath, "https", "http"), UriKind.Absolute)
                     myLBPMusicPlayer.Play()
 
                     ' Count Playtime
-                    myPlaytime = ReadWebText(Variablen.myServerID & "musicplayer/getsong.php")
+                    ReadWebText(Variablen.myServerID & "musicplayer/getsong.php")
 
                     Exit Sub
 
@@ -442,13 +440,12 @@ Public Class MainWindow
             myStopTimeStamp = DateTime.Now
 
             Dim myPath As String = Variablen.myServerID & DirectCast(ListSongs.Items(thumber - 1), Song).Path.ToString
-            Dim myPlaytime As String
 
             myLBPMusicPlayer.Source = New Uri(Microsoft.VisualBasic.Replace(myPath, "https", "http"), UriKind.Absolute)
             myLBPMusicPlayer.Play()
 
             ' Count Playtime
-            myPlaytime = ReadWebText(Variablen.myServerID & "musicplayer/getsong.php")
+            ReadWebText(Variablen.myServerID & "musicplayer/getsong.php")
 
         Catch ex As Exception
         End Try
@@ -543,13 +540,12 @@ Public Class MainWindow
 
                         'http://musicportal.example/songs/xxx.ogg
                         Dim myPath As String = Variablen.myServerID & DirectCast(ListSongs.Items(i + 1), Song).Path.ToString
-                        Dim myPlaytime As String
 
                         myLBPMusicPlayer.Source = New Uri(Microsoft.VisualBasic.Replace(myPath, "https", "http"), UriKind.Absolute)
                         myLBPMusicPlayer.Play()
 
                         ' Count Playtime
-                        myPlaytime = ReadWebText(Variablen.myServerID & "musicplayer/getsong.php")
+                        ReadWebText(Variablen.myServerID & "musicplayer/getsong.php")
 
                         Exit For
 
@@ -606,7 +602,6 @@ Public Class MainWindow
 
             'http://musicportal.example/songs/xxx.ogg
             Dim myPath As String = Variablen.myServerID & DirectCast(ListSongs.SelectedItem, Song).Path.ToString
-            Dim myPlaytime As String
 
             ' The old source is stopped before it is replaced so the new song starts from position
             ' zero.
@@ -615,7 +610,7 @@ Public Class MainWindow
             myLBPMusicPlayer.Play()
 
             ' Count Playtime
-            myPlaytime = ReadWebText(Variablen.myServerID & "musicplayer/getsong.php")
+            ReadWebText(Variablen.myServerID & "musicplayer/getsong.php")
 
         Catch ex As Exception
         End Try
@@ -664,14 +659,13 @@ Public Class MainWindow
 
             'http://musicportal.example/songs/xxx.ogg
             Dim myPath As String = Variablen.myServerID & DirectCast(ListSongs.SelectedItem, Song).Path.ToString
-            Dim myPlaytime As String
 
             myLBPMusicPlayer.Stop()
             myLBPMusicPlayer.Source = New Uri(Microsoft.VisualBasic.Replace(myPath, "https", "http"), UriKind.Absolute)
             myLBPMusicPlayer.Play()
 
             ' Count Playtime
-            myPlaytime = ReadWebText(Variablen.myServerID & "musicplayer/getsong.php")
+            ReadWebText(Variablen.myServerID & "musicplayer/getsong.php")
 
         Catch ex As Exception
         End Try
@@ -690,7 +684,6 @@ Public Class MainWindow
 
             If Not (myPath = "") Then
 
-                Dim myPlaytime As String
                 Dim saveFileDialog1 As New SaveFileDialog()
 
                 saveFileDialog1.Filter = "Music file (*.mp3)|*.mp3"
@@ -710,7 +703,7 @@ Public Class MainWindow
                     myWin2.ShowDialog()
 
                     ' Count Playtime
-                    myPlaytime = ReadWebText(Variablen.myServerID & "musicplayer/getdownload.php")
+                    ReadWebText(Variablen.myServerID & "musicplayer/getdownload.php")
 
                 End If
 
