@@ -329,10 +329,10 @@ Public Class MainWindow
                 ' A song is matched to the playing source by comparing "/" plus Song.Path with the
                 ' unescaped URI path. This relies on the source being Variablen.myServerID followed
                 ' by Path.
-                If "/" & DirectCast(ListSongs.Items(i), Song).Path.ToString = Uri.UnescapeDataString(myLBPMusicPlayer.Source.AbsolutePath) Then
+                If "/" & DirectCast(ListSongs.Items(i), Song).Path = Uri.UnescapeDataString(myLBPMusicPlayer.Source.AbsolutePath) Then
 
                     'http://musicportal.example/songs/xxx.ogg
-                    Dim myPath As String = Variablen.myServerID & DirectCast(ListSongs.Items(i - 1), Song).Path.ToString
+                    Dim myPath As String = Variablen.myServerID & DirectCast(ListSongs.Items(i - 1), Song).Path
 
                     ' Replace swaps every "https" in the string, not only the scheme, and it is
                     ' case-sensitive.
@@ -401,10 +401,10 @@ Public Class MainWindow
 
             ' The loop stops at Count - 2, so Next on the last song does nothing.
             For i = 0 To ListSongs.Items.Count - 2
-                If "/" & DirectCast(ListSongs.Items(i), Song).Path.ToString = Uri.UnescapeDataString(myLBPMusicPlayer.Source.AbsolutePath) Then
+                If "/" & DirectCast(ListSongs.Items(i), Song).Path = Uri.UnescapeDataString(myLBPMusicPlayer.Source.AbsolutePath) Then
 
                     'http://musicportal.example/songs/xxx.ogg
-                    Dim myPath As String = Variablen.myServerID & DirectCast(ListSongs.Items(i + 1), Song).Path.ToString
+                    Dim myPath As String = Variablen.myServerID & DirectCast(ListSongs.Items(i + 1), Song).Path
 
                     myLBPMusicPlayer.Source = New Uri(Microsoft.VisualBasic.Replace(myPath, "https", "http"), UriKind.Absolute)
                     myLBPMusicPlayer.Play()
@@ -439,7 +439,7 @@ Public Class MainWindow
 
             myStopTimeStamp = DateTime.Now
 
-            Dim myPath As String = Variablen.myServerID & DirectCast(ListSongs.Items(thumber - 1), Song).Path.ToString
+            Dim myPath As String = Variablen.myServerID & DirectCast(ListSongs.Items(thumber - 1), Song).Path
 
             myLBPMusicPlayer.Source = New Uri(Microsoft.VisualBasic.Replace(myPath, "https", "http"), UriKind.Absolute)
             myLBPMusicPlayer.Play()
@@ -462,8 +462,8 @@ Public Class MainWindow
 
             For i = 0 To ListSongs.Items.Count - 1
                 ' Before anything has played, Source is Nothing, and the exception is swallowed.
-                If "/" & DirectCast(ListSongs.Items(i), Song).Path.ToString = Uri.UnescapeDataString(myLBPMusicPlayer.Source.AbsolutePath) Then
-                    Dim myLBPme As String = DirectCast(ListSongs.Items(i), Song).LBPme.ToString
+                If "/" & DirectCast(ListSongs.Items(i), Song).Path = Uri.UnescapeDataString(myLBPMusicPlayer.Source.AbsolutePath) Then
+                    Dim myLBPme As String = DirectCast(ListSongs.Items(i), Song).LBPme
                     ' Process.Start would also launch local files or programs, so only absolute
                     ' http and https addresses are opened.
                     If Not (Trim(myLBPme) = "") AndAlso IsWebLink(myLBPme) Then Process.Start(myLBPme)
@@ -488,9 +488,9 @@ Public Class MainWindow
         Try
 
             For i = 0 To ListSongs.Items.Count - 1
-                If "/" & DirectCast(ListSongs.Items(i), Song).Path.ToString = Uri.UnescapeDataString(myLBPMusicPlayer.Source.AbsolutePath) Then
-                    txtCreator.Text = DirectCast(ListSongs.Items(i), Song).Creator.ToString
-                    txtSontitel.Text = DirectCast(ListSongs.Items(i), Song).Songtitle.ToString
+                If "/" & DirectCast(ListSongs.Items(i), Song).Path = Uri.UnescapeDataString(myLBPMusicPlayer.Source.AbsolutePath) Then
+                    txtCreator.Text = DirectCast(ListSongs.Items(i), Song).Creator
+                    txtSontitel.Text = DirectCast(ListSongs.Items(i), Song).Songtitle
                     ' Selecting the row keeps the list highlight in step with the song that is
                     ' actually open.
                     ListSongs.SelectedIndex = i
@@ -536,10 +536,10 @@ Public Class MainWindow
                 ' The loop stops at Count - 2, so the last song has no successor and playback
                 ' simply stops there.
                 For i = 0 To ListSongs.Items.Count - 2
-                    If "/" & DirectCast(ListSongs.Items(i), Song).Path.ToString = Uri.UnescapeDataString(myLBPMusicPlayer.Source.AbsolutePath) Then
+                    If "/" & DirectCast(ListSongs.Items(i), Song).Path = Uri.UnescapeDataString(myLBPMusicPlayer.Source.AbsolutePath) Then
 
                         'http://musicportal.example/songs/xxx.ogg
-                        Dim myPath As String = Variablen.myServerID & DirectCast(ListSongs.Items(i + 1), Song).Path.ToString
+                        Dim myPath As String = Variablen.myServerID & DirectCast(ListSongs.Items(i + 1), Song).Path
 
                         myLBPMusicPlayer.Source = New Uri(Microsoft.VisualBasic.Replace(myPath, "https", "http"), UriKind.Absolute)
                         myLBPMusicPlayer.Play()
@@ -601,7 +601,7 @@ Public Class MainWindow
             myStopTimeStamp = DateTime.Now
 
             'http://musicportal.example/songs/xxx.ogg
-            Dim myPath As String = Variablen.myServerID & DirectCast(ListSongs.SelectedItem, Song).Path.ToString
+            Dim myPath As String = Variablen.myServerID & DirectCast(ListSongs.SelectedItem, Song).Path
 
             ' The old source is stopped before it is replaced so the new song starts from position
             ' zero.
@@ -626,7 +626,7 @@ Public Class MainWindow
         Try
 
             If Not IsNothing(DirectCast(ListSongs.SelectedItem, Song).LBPme) AndAlso IsWebLink(DirectCast(ListSongs.SelectedItem, Song).LBPme) Then
-                Process.Start(DirectCast(ListSongs.SelectedItem, Song).LBPme.ToString)
+                Process.Start(DirectCast(ListSongs.SelectedItem, Song).LBPme)
             Else
                 MessageBox.Show("Sorry, no link available...", "LBPMusicPlayer", MessageBoxButton.OK, MessageBoxImage.Error)
             End If
@@ -658,7 +658,7 @@ Public Class MainWindow
             myStopTimeStamp = DateTime.Now
 
             'http://musicportal.example/songs/xxx.ogg
-            Dim myPath As String = Variablen.myServerID & DirectCast(ListSongs.SelectedItem, Song).Path.ToString
+            Dim myPath As String = Variablen.myServerID & DirectCast(ListSongs.SelectedItem, Song).Path
 
             myLBPMusicPlayer.Stop()
             myLBPMusicPlayer.Source = New Uri(Microsoft.VisualBasic.Replace(myPath, "https", "http"), UriKind.Absolute)
@@ -680,7 +680,7 @@ Public Class MainWindow
 
         Try
 
-            Dim myPath As String = Variablen.myServerID & DirectCast(ListSongs.SelectedItem, Song).Path.ToString
+            Dim myPath As String = Variablen.myServerID & DirectCast(ListSongs.SelectedItem, Song).Path
 
             If Not (myPath = "") Then
 
