@@ -428,18 +428,18 @@ Public Class MainWindow
     ''' <remarks>Funktion zum Abspielen des Musikplayers (Random)</remarks>
     Private Sub MusicPlayerRand()
 
-        ' Rnd returns values in [0, 1), so thumber ranges from 1 to Count and may pick the song
+        ' Rnd returns values in [0, 1), so myRandomNumber ranges from 1 to Count and may pick the song
         ' already playing. With an empty list, index -1 throws and the Try swallows it.
         Randomize(Timer)
 
         ' Zufallszahl zwischen 1 und Anzahl der Songs
-        Dim thumber As Integer = Int(Rnd() * ListSongs.Items.Count) + 1
+        Dim myRandomNumber As Integer = Int(Rnd() * ListSongs.Items.Count) + 1
 
         Try
 
             myStopTimeStamp = DateTime.Now
 
-            Dim myPath As String = Variablen.myServerID & DirectCast(ListSongs.Items(thumber - 1), Song).Path
+            Dim myPath As String = Variablen.myServerID & DirectCast(ListSongs.Items(myRandomNumber - 1), Song).Path
 
             myLBPMusicPlayer.Source = New Uri(Microsoft.VisualBasic.Replace(myPath, "https", "http"), UriKind.Absolute)
             myLBPMusicPlayer.Play()
@@ -483,7 +483,7 @@ Public Class MainWindow
     Private Sub MusicPlayerOpened()
 
         Dim i As Integer
-        Dim j As Boolean = False
+        Dim mySongFound As Boolean = False
 
         Try
 
@@ -494,7 +494,7 @@ Public Class MainWindow
                     ' Selecting the row keeps the list highlight in step with the song that is
                     ' actually open.
                     ListSongs.SelectedIndex = i
-                    j = True
+                    mySongFound = True
                     Exit For
                 End If
             Next
@@ -502,8 +502,8 @@ Public Class MainWindow
         Catch ex As Exception
         End Try
 
-        ' This also covers a failed lookup, because the Catch leaves j False.
-        If j = False Then
+        ' This also covers a failed lookup, because the Catch leaves mySongFound False.
+        If mySongFound = False Then
             txtCreator.Text = "---"
             txtSontitel.Text = "---"
         End If
