@@ -915,26 +915,26 @@ Public Class MainWindow
     ''' <summary>
     ''' MenuViewOpenClick Klasse
     ''' </summary>
-    ''' <remarks>Funktion zum Ausklappen aller xamlGeneralExpander (Expander)</remarks>
+    ''' <remarks>Funktion zum Ausklappen aller Expander</remarks>
     Private Sub MenuViewOpenClick()
-        PrintVisualTreeRecursive(Me, True)
+        SetExpandersRecursive(Me, True)
     End Sub
 
     ''' <summary>
     ''' MenuViewCloseClick Klasse
     ''' </summary>
-    ''' <remarks>Funktion zum Einklappen aller xamlGeneralExpander (Expander)</remarks>
+    ''' <remarks>Funktion zum Einklappen aller Expander</remarks>
     Private Sub MenuViewCloseClick()
-        PrintVisualTreeRecursive(Me, False)
+        SetExpandersRecursive(Me, False)
     End Sub
 
     ''' <summary>
-    ''' PrintVisualTreeRecursive Klasse
+    ''' SetExpandersRecursive Klasse
     ''' </summary>
     ''' <param name="parent"></param>
-    ''' <param name="isvisible"></param>
-    ''' <remarks>Funktion zum Ein- und Ausklappen aller xamlGeneralExpander (Expander)</remarks>
-    Private Sub PrintVisualTreeRecursive(ByVal parent As System.Windows.DependencyObject, ByVal isvisible As Boolean)
+    ''' <param name="isExpanded"></param>
+    ''' <remarks>Funktion zum Ein- und Ausklappen aller Expander</remarks>
+    Private Sub SetExpandersRecursive(ByVal parent As System.Windows.DependencyObject, ByVal isExpanded As Boolean)
 
         Dim numVisuals As Integer
 
@@ -942,7 +942,7 @@ Public Class MainWindow
         ' Every Expander in the window is affected, including the group headers of the list.
         If parent.GetType().ToString = "System.Windows.Controls.Expander" Then
             Try
-                DirectCast(parent, System.Windows.Controls.Expander).IsExpanded = isvisible
+                DirectCast(parent, System.Windows.Controls.Expander).IsExpanded = isExpanded
             Catch ex As Exception
             End Try
         End If
@@ -951,8 +951,7 @@ Public Class MainWindow
 
         If numVisuals > 0 Then
             For i As Integer = 0 To numVisuals - 1
-                Dim Visual As System.Windows.DependencyObject = VisualTreeHelper.GetChild(parent, i)
-                PrintVisualTreeRecursive(Visual, isvisible)
+                SetExpandersRecursive(VisualTreeHelper.GetChild(parent, i), isExpanded)
             Next
         End If
 
