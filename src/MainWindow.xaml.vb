@@ -453,10 +453,10 @@ Public Class MainWindow
     End Sub
 
     ''' <summary>
-    ''' MusicPlayerQueue Klasse
+    ''' MusicPlayerOpenLBPme Klasse
     ''' </summary>
     ''' <remarks>Funktion zum Öffnen der LBPme Webseite des laufenden Songs</remarks>
-    Private Sub MusicPlayerQueue(ByVal sender As System.Object, ByVal args As System.Windows.Input.MouseButtonEventArgs)
+    Private Sub MusicPlayerOpenLBPme(ByVal sender As System.Object, ByVal args As System.Windows.Input.MouseButtonEventArgs)
 
         Try
 
@@ -618,10 +618,10 @@ Public Class MainWindow
     End Sub
 
     ''' <summary>
-    ''' PlayListQueue Klasse
+    ''' PlayListOpenLBPme Klasse
     ''' </summary>
     ''' <remarks>Funktion zum Öffnen der LBPme Webseite</remarks>
-    Private Sub PlayListQueue()
+    Private Sub PlayListOpenLBPme()
 
         Try
 
