@@ -574,12 +574,8 @@ Public Class MainWindow
             ' Before media is opened, NaturalDuration throws, and the click is ignored.
             Dim myPosition As Integer = CInt(myLBPMusicPlayer.NaturalDuration.TimeSpan.TotalMilliseconds * myProcent)
 
-            Dim myTimeSpan As TimeSpan
-
             ' Zeit für Position in Millisekunden senden
-            myTimeSpan = New TimeSpan(0, 0, 0, 0, myPosition)
-
-            myLBPMusicPlayer.Position = myTimeSpan
+            myLBPMusicPlayer.Position = New TimeSpan(0, 0, 0, 0, myPosition)
 
         Catch ex As Exception
         End Try
