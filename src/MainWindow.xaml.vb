@@ -490,7 +490,7 @@ Public Class MainWindow
             For i = 0 To ListSongs.Items.Count - 1
                 If "/" & DirectCast(ListSongs.Items(i), Song).Path = Uri.UnescapeDataString(myLBPMusicPlayer.Source.AbsolutePath) Then
                     txtCreator.Text = DirectCast(ListSongs.Items(i), Song).Creator
-                    txtSontitel.Text = DirectCast(ListSongs.Items(i), Song).Songtitle
+                    txtSongtitel.Text = DirectCast(ListSongs.Items(i), Song).Songtitle
                     ' Selecting the row keeps the list highlight in step with the song that is
                     ' actually open.
                     ListSongs.SelectedIndex = i
@@ -505,7 +505,7 @@ Public Class MainWindow
         ' This also covers a failed lookup, because the Catch leaves mySongFound False.
         If mySongFound = False Then
             txtCreator.Text = "---"
-            txtSontitel.Text = "---"
+            txtSongtitel.Text = "---"
         End If
 
     End Sub
